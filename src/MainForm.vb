@@ -115,7 +115,7 @@ Public Class MainForm
 
             UpdateStatusMessage("Decompressing and Installing downloaded file...")
             Dim unzipper As New ICSharpCode.SharpZipLib.Zip.FastZip
-            unzipper.ExtractZip(updateDirectory & "\" & StripFileName(downloadFile), GetApplicationPath(), ICSharpCode.SharpZipLib.Zip.FastZip.Overwrite.Always, Nothing, ".*", ".*")
+            unzipper.ExtractZip(updateDirectory & "\" & StripFileName(downloadFile), GetApplicationPath(), ICSharpCode.SharpZipLib.Zip.FastZip.Overwrite.Always, Nothing, ".*", ".*", False)
 
             IO.File.Delete(updateDirectory & "\" & StripFileName(downloadFile))
 
