@@ -39,4 +39,21 @@ Public Class ServiceTests
         Assert.Equal("2.0", information.UpdateVersion)
     End Sub
 
+    <Fact>
+    Public Sub CancelAsyncReportsThatCallCancelled()
+        Dim updates As New productupdateservice.updates() With {.Url = ServiceFixture.Address}
+        Dim done As New ManualResetEvent(False)
+        Dim cancelled As Boolean
+        AddHandler updates.IsProductUpdateAvailableCompleted, Sub(sender, e)
+                                                                  cancelled = e.Cancelled
+                                                                  done.Set()
+                                                              End Sub
+        Dim pendingCall As New Object
+        updates.IsProductUpdateAvailableAsync("Demo", "1.0", pendingCall)
+        updates.CancelAsync(pendingCall)
+
+        Assert.True(done.WaitOne(10000))
+        Assert.True(cancelled)
+    End Sub
+
 End Class
