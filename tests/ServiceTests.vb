@@ -6,7 +6,7 @@ Imports Xunit
 Public Class ServiceTests
 
     <Fact>
-    Public Sub TheServiceAtTheSettingsAddressTellsOfANewerVersionAndItsFiles()
+    Public Sub TheServiceTellsOfANewerVersionAndItsFiles()
         Dim updates As New productupdateservice.updates() With {.Url = ServiceFixture.Address}
         Assert.True(updates.IsProductUpdateAvailable("Demo", "1.0"))
         Assert.False(updates.IsProductUpdateAvailable("Demo", "2.0"))
