@@ -24,12 +24,16 @@ Public Class Crc
             fs = New FileStream(strFile, FileMode.Open, _
               FileAccess.Read, FileShare.ReadWrite)
         Catch
-            ' Open failures return the same value as an empty file.
-            Return "00000000"
+            ' Open failures return no checksum, which no file's checksum matches.
+            Return ""
         End Try
-        Dim byteArr(CInt(fs.Length) - 1) As Byte  'The file size
-        fs.Read(byteArr, 0, CInt(fs.Length))      'Read file into a byte array
-        fs.Close()  'Close the file
+        Dim byteArr() As Byte
+        Try
+            ReDim byteArr(CInt(fs.Length) - 1)  'The file size
+            fs.Read(byteArr, 0, CInt(fs.Length))      'Read file into a byte array
+        Finally
+            fs.Close()  'Close the file
+        End Try
         fs = Nothing  'Free the FileStream object
         Return CRC32(byteArr)
     End Function 'CRC32File

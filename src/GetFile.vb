@@ -264,6 +264,7 @@ Public Class GetFile
                     End If
 
                     Dim intReadBytes As Integer = s.Receive(bytearrayRead)
+                    If intReadBytes = 0 Then Throw New IOException("The server closed the connection before the whole file was sent")
 
                     If boolHeaderRecieved = False Then
 
@@ -306,6 +307,7 @@ Public Class GetFile
 
                             End Select
 
+                            If mResponseHeader.HeaderField.Item("Content-Length") Is Nothing Then Throw New ProtocolViolationException("The response does not give its Content-Length")
                             intContentLength = CType(mResponseHeader.HeaderField.Item("Content-Length"), Integer)
 
                             RaiseEvent BytesToDownload(mintUniqueID, intContentLength)
@@ -330,7 +332,7 @@ Public Class GetFile
 
                     End If
 
-                    If intDownloadedBytes >= intContentLength Then
+                    If boolHeaderRecieved AndAlso intDownloadedBytes >= intContentLength Then
                         boolReadComplete = True
                     End If
 
@@ -450,7 +452,7 @@ Public Class GetFile
                     Dim i As Integer = s.Receive(bytearrayRead)
                     strResponseHeader &= Encoding.ASCII.GetString(bytearrayRead, 0, i)
 
-                    If s.Available = 0 Then
+                    If i = 0 OrElse strResponseHeader.Contains(vbCrLf & vbCrLf) Then
                         boolReadComplete = True
                     End If
 
@@ -494,10 +496,12 @@ Public Class GetFile
     Private Function SetServerIPEndPoint(ByVal strServer As String, ByVal intPort As Integer) As Boolean
 
         Try
-            Dim byteaddressList As IPHostEntry = Dns.GetHostEntry(strServer)
+            ' A port in the server name ("host:port") takes the place of the one given
+            Dim uriServer As New Uri("http://" & strServer)
+            Dim byteaddressList As IPHostEntry = Dns.GetHostEntry(uriServer.DnsSafeHost)
 
-            Dim ipv4Server As IPAddress = byteaddressList.AddressList(0)
-            mepServer = New IPEndPoint(ipv4Server, intPort)
+            Dim ipv4Server As IPAddress = Array.Find(byteaddressList.AddressList, Function(address) address.AddressFamily = AddressFamily.InterNetwork)
+            mepServer = New IPEndPoint(ipv4Server, If(uriServer.IsDefaultPort, intPort, uriServer.Port))
 
         Catch err As Exception
             Return False

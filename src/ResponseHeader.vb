@@ -93,6 +93,7 @@ Public Class ResponseStatus
     Public ReadOnly Property StatusCode() As enumStatusCode
         Get
             Try
+                If Not [Enum].IsDefined(GetType(enumStatusCode), mintStatusCode) Then Return enumStatusCode.UNKOWN
                 Return CType(mintStatusCode, enumStatusCode)
             Catch e As Exception
                 Return enumStatusCode.UNKOWN
@@ -172,7 +173,7 @@ Public Class ResponseHeader
         Dim reStatus As New Regex("^(?<httpversion>[^ ]+)[ ](?<statuscode>\d+)[ ](?<reasonphrase>.+)")
 
         ' Header fieldlines Regularexpression
-        Dim re As New Regex("^(?<name>[^:]+):[ ](?<value>.+)")
+        Dim re As New Regex("^(?<name>[^:]+):[ ]*(?<value>.*)")
 
         straryHeaders = Split(mstrHeaderString, vbCrLf)
 
