@@ -36,33 +36,36 @@ Public Class MainForm
     End Function
     Public Sub GetUpdateInformation()
         Try
-            Me.Cursor = Cursors.WaitCursor
+            Invoke(Sub() Me.Cursor = Cursors.WaitCursor)
             Dim updates As New productupdateservice.updates()
             If updates.IsProductUpdateAvailable(Helper.Product, Helper.Version) Then
                 _updateInformation = updates.GetUpdateInformation(Helper.Product, Helper.Version)
                 UpdateStatusMessage("Update to version " & _updateInformation.UpdateVersion & " is available." & vbCrLf & vbCrLf & "Click the 'Download Update' button to update your sofware.")
 
                 Try
-                    uiWebBrowser.Navigate(_updateInformation.UpdateContentURL)
+                    Invoke(Sub() uiWebBrowser.Navigate(_updateInformation.UpdateContentURL))
                 Catch ex As Exception
                 End Try
 
-                Me.Cursor = Cursors.Default
+                Invoke(Sub()
+                           Me.Cursor = Cursors.Default
 
-                uiDownloadButton.Enabled = True : uiCancelButton.Enabled = True
-                Application.DoEvents() : Me.Refresh()
+                           uiDownloadButton.Enabled = True : uiCancelButton.Enabled = True
+                           Application.DoEvents() : Me.Refresh()
+                       End Sub)
             Else
-                Me.Cursor = Cursors.Default
-                MessageBox.Show("There are currently no updates available for " & Helper.Product & " (version " & Helper.Version & ")", "No Updates Available...", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Invoke(Sub() Me.Cursor = Cursors.Default)
+                Invoke(Sub() MessageBox.Show("There are currently no updates available for " & Helper.Product & " (version " & Helper.Version & ")", "No Updates Available...", MessageBoxButtons.OK, MessageBoxIcon.Information))
                 CloseApp()
             End If
         Catch ex As Exception
-            Me.Cursor = Cursors.Default
-            If MessageBox.Show("Sorry could not contact the update service" & vbCrLf & vbCrLf & "Either the update service is currently unavailable or your computer is not currently connected to the internet", "Failed to contact update service...", MessageBoxButtons.OK, MessageBoxIcon.Error) = Windows.Forms.DialogResult.OK Then CloseApp()
+            Invoke(Sub() Me.Cursor = Cursors.Default)
+            If Invoke(Function() MessageBox.Show("Sorry could not contact the update service" & vbCrLf & vbCrLf & "Either the update service is currently unavailable or your computer is not currently connected to the internet", "Failed to contact update service...", MessageBoxButtons.OK, MessageBoxIcon.Error)) = Windows.Forms.DialogResult.OK Then CloseApp()
         End Try
 
     End Sub
     Private Sub CloseApp()
+        If InvokeRequired Then Invoke(New MethodInvoker(AddressOf CloseApp)) : Exit Sub
         uiCancelButton.Enabled = True : Application.DoEvents()
         End
     End Sub
@@ -75,7 +78,9 @@ Public Class MainForm
     End Sub
     Private Sub DoUpdate()
         UpdateStatusMessage("Downloading Update...")
-        uiDownloadZeroLabel.Visible = True : uiDownloadMaximumLabel.Visible = True
+        Invoke(Sub()
+                   uiDownloadZeroLabel.Visible = True : uiDownloadMaximumLabel.Visible = True
+               End Sub)
 
         Dim downloadFile As String
         Dim newCRC As String
@@ -97,7 +102,7 @@ Public Class MainForm
             downloadFile = _updateInformation.UpdateFiles(downloadIndex)
             _fileDownload.URL = downloadFile
             If Not _fileDownload.DoDownload(updateDirectory & "\" & StripFileName(downloadFile)) Then
-                MessageBox.Show("Failed to download the update, please try again later to update the software", "Update Failed - Failed to download update...", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Invoke(Sub() MessageBox.Show("Failed to download the update, please try again later to update the software", "Update Failed - Failed to download update...", MessageBoxButtons.OK, MessageBoxIcon.Exclamation))
                 DeleteFolderRecursive(updateDirectory) : CloseApp()
             End If
 
@@ -107,11 +112,11 @@ Public Class MainForm
             storedCRC = _updateInformation.CRCFiles(downloadIndex)
             crcCalculator = Nothing
             If newCRC <> storedCRC Then
-                MessageBox.Show("The update file downloaded was found to be inconsistent, please try again later to update the software. If the problem persists please contact technical support", "Update Failed - Downloaded File Inconsistent...", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Invoke(Sub() MessageBox.Show("The update file downloaded was found to be inconsistent, please try again later to update the software. If the problem persists please contact technical support", "Update Failed - Downloaded File Inconsistent...", MessageBoxButtons.OK, MessageBoxIcon.Exclamation))
                 DeleteFolderRecursive(updateDirectory) : CloseApp()
             End If
 
-            uiCancelButton.Enabled = False : Application.DoEvents()
+            Invoke(Sub() uiCancelButton.Enabled = False) : Application.DoEvents()
 
             UpdateStatusMessage("Decompressing and Installing downloaded file...")
             Dim unzipper As New ICSharpCode.SharpZipLib.Zip.FastZip
@@ -125,10 +130,11 @@ Public Class MainForm
 
         DeleteFolderRecursive(updateDirectory)
         UpdateStatusMessage("Update Complete") : Application.DoEvents()
-        MessageBox.Show("Update has completed successfully" & vbCrLf & vbCrLf & "The next time you run " & Helper.Product & " you will be using version " & _updateInformation.UpdateVersion, "Update Complete...", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Invoke(Sub() MessageBox.Show("Update has completed successfully" & vbCrLf & vbCrLf & "The next time you run " & Helper.Product & " you will be using version " & _updateInformation.UpdateVersion, "Update Complete...", MessageBoxButtons.OK, MessageBoxIcon.Information))
         CloseApp()
     End Sub
     Private Sub UpdateStatusMessage(ByVal information As String)
+        If InvokeRequired Then Invoke(New Action(Of String)(AddressOf UpdateStatusMessage), information) : Exit Sub
         uiStatusMessageLabel.Text = information : uiStatusMessageLabel.Refresh() : Thread.Sleep(100) : Application.DoEvents()
     End Sub
     Private Sub MainForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -138,7 +144,6 @@ Public Class MainForm
         UpdateStatusMessage("Checking availability of updates for " & Helper.Product & " version " & Helper.Version)
 
         uiCheckForUpdatesTimer.Enabled = True
-        Windows.Forms.Control.CheckForIllegalCrossThreadCalls = False
 
     End Sub
     Private Sub uiCheckForUpdatesTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles uiCheckForUpdatesTimer.Tick
@@ -167,10 +172,11 @@ CLOSE_APP:
 
     End Sub
     Private Sub objFD_BytesRecieved(ByVal intUniqueID As Integer, ByVal intBytes As Integer, ByVal intTotalBytes As Integer) Handles _fileDownload.BytesRecieved
+        If InvokeRequired Then Invoke(New GetFile.BytesRecievedEventHandler(AddressOf objFD_BytesRecieved), intUniqueID, intBytes, intTotalBytes) : Exit Sub
         ProgressBar1.Value = intTotalBytes
-        Application.DoEvents()
     End Sub
     Private Sub objFD_BytesToDownload(ByVal intUniqueID As Integer, ByVal intTotalBytes As Integer) Handles _fileDownload.BytesToDownload
+        If InvokeRequired Then Invoke(New GetFile.BytesToDownloadEventHandler(AddressOf objFD_BytesToDownload), intUniqueID, intTotalBytes) : Exit Sub
         ProgressBar1.Maximum = intTotalBytes
         ProgressBar1.Value = 0
         uiDownloadMaximumLabel.Text = CInt(intTotalBytes / 1024).ToString & "KB"
