@@ -209,7 +209,7 @@ Public Class GetFile
         Try
 
             s = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-            s.Connect(CType(mepServer, EndPoint))
+            s.Connect(mepServer)
 
             If s Is Nothing Then
                 RaiseEvent Failed(mintUniqueID, "Socket Failed to Initialise!")
@@ -238,8 +238,7 @@ Public Class GetFile
                 Dim bytearrayRequest As Byte()
                 bytearrayRequest = Encoding.ASCII.GetBytes(strRequest)
 
-                Dim intSentBytes As Integer
-                intSentBytes = s.Send(bytearrayRequest)
+                s.Send(bytearrayRequest)
 
                 Dim bytearrayRead As Byte()
                 bytearrayRead = New [Byte](1023) {}
@@ -418,7 +417,7 @@ Public Class GetFile
         Try
 
             s = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-            s.Connect(CType(mepServer, EndPoint))
+            s.Connect(mepServer)
 
             If s Is Nothing Then
                 Return False
@@ -439,8 +438,7 @@ Public Class GetFile
                 Dim bytearrayHead As Byte()
                 bytearrayHead = Encoding.ASCII.GetBytes(strHead)
 
-                Dim intSentBytes As Integer
-                intSentBytes = s.Send(bytearrayHead)
+                s.Send(bytearrayHead)
 
                 Dim bytearrayRead As Byte()
                 bytearrayRead = New [Byte](1023) {}
@@ -498,9 +496,9 @@ Public Class GetFile
         Try
             ' A port in the server name ("host:port") takes the place of the one given
             Dim uriServer As New Uri("http://" & strServer)
-            Dim byteaddressList As IPHostEntry = Dns.GetHostEntry(uriServer.DnsSafeHost)
+            Dim hostEntry As IPHostEntry = Dns.GetHostEntry(uriServer.DnsSafeHost)
 
-            Dim ipv4Server As IPAddress = Array.Find(byteaddressList.AddressList, Function(address) address.AddressFamily = AddressFamily.InterNetwork)
+            Dim ipv4Server As IPAddress = Array.Find(hostEntry.AddressList, Function(address) address.AddressFamily = AddressFamily.InterNetwork)
             mepServer = New IPEndPoint(ipv4Server, If(uriServer.IsDefaultPort, intPort, uriServer.Port))
 
         Catch err As Exception
