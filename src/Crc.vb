@@ -55,8 +55,7 @@ Public Class Crc
         ' The byte changes only the low 8 bits.
         intCRC = intCRC Xor byteCurrent
         For inti = 0 To 7  'Do the main CRC calculation
-            Dim intCheck = intCRC And &H1
-            If intCheck = 0 Then
+            If (intCRC And &H1) = 0 Then
                 intCRC = RightShift(intCRC)
             Else
                 ' Reflected CRC-32 polynomial, applied when the bit shifted out was 1.

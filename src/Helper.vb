@@ -16,8 +16,7 @@ Public Class Helper
                 If strArg.Trim.ToLower().StartsWith("/prod:") Then
                     'Get value, if we can
                     Try
-                        Dim strProduct As String = strArg.Trim.Substring("/prod:".Length)
-                        _product = strProduct
+                        _product = strArg.Trim.Substring("/prod:".Length)
                     Catch ex As Exception
                         boolRetValue = False
                     End Try
@@ -27,8 +26,7 @@ Public Class Helper
                 If strArg.Trim.ToLower().StartsWith("/ver:") Then
                     'Get value
                     Try
-                        Dim strVersion As String = strArg.Trim.Substring("/ver:".Length)
-                        _version = strVersion
+                        _version = strArg.Trim.Substring("/ver:".Length)
                     Catch ex As Exception
                         boolRetValue = False
                     End Try
@@ -38,8 +36,7 @@ Public Class Helper
                 If strArg.Trim.ToLower().StartsWith("/callcomp:") Then
                     'Get value
                     Try
-                        Dim strCallingComponent As String = strArg.Trim.Substring("/callcomp:".Length)
-                        _callingComponent = strCallingComponent
+                        _callingComponent = strArg.Trim.Substring("/callcomp:".Length)
                     Catch ex As Exception
                         boolRetValue = False
                     End Try

@@ -7,8 +7,7 @@ Public Class MainForm
     Private _updateThread As Thread = Nothing
     Private Function StripFileName(ByVal theFileName As String) As String
         Dim ind As Integer = theFileName.LastIndexOf("/")
-        Dim returnStr As String = theFileName.Substring(ind + 1)
-        Return returnStr
+        Return theFileName.Substring(ind + 1)
     End Function
     Public Function IsProcessRunning(ByVal callingComponent As String) As Boolean
         Dim CurrentlyRunningProcess As Process
@@ -22,9 +21,7 @@ Public Class MainForm
         Return False
     End Function
     Private Function GetApplicationPath() As String
-        Dim applicationName As String
-        applicationName = Application.ExecutablePath
-        Return IO.Path.GetDirectoryName(applicationName)
+        Return IO.Path.GetDirectoryName(Application.ExecutablePath)
     End Function
     Private Function DeleteFolderRecursive(ByVal folder As String) As Boolean
         Try
