@@ -168,12 +168,12 @@ CLOSE_APP:
         _updateThread.Start()
 
     End Sub
-    Private Sub objFD_BytesRecieved(ByVal intUniqueID As Integer, ByVal intBytes As Integer, ByVal intTotalBytes As Integer) Handles _fileDownload.BytesRecieved
-        If InvokeRequired Then Invoke(New GetFile.BytesRecievedEventHandler(AddressOf objFD_BytesRecieved), intUniqueID, intBytes, intTotalBytes) : Exit Sub
+    Private Sub _fileDownload_BytesRecieved(ByVal intUniqueID As Integer, ByVal intBytes As Integer, ByVal intTotalBytes As Integer) Handles _fileDownload.BytesRecieved
+        If InvokeRequired Then Invoke(New GetFile.BytesRecievedEventHandler(AddressOf _fileDownload_BytesRecieved), intUniqueID, intBytes, intTotalBytes) : Exit Sub
         ProgressBar1.Value = intTotalBytes
     End Sub
-    Private Sub objFD_BytesToDownload(ByVal intUniqueID As Integer, ByVal intTotalBytes As Integer) Handles _fileDownload.BytesToDownload
-        If InvokeRequired Then Invoke(New GetFile.BytesToDownloadEventHandler(AddressOf objFD_BytesToDownload), intUniqueID, intTotalBytes) : Exit Sub
+    Private Sub _fileDownload_BytesToDownload(ByVal intUniqueID As Integer, ByVal intTotalBytes As Integer) Handles _fileDownload.BytesToDownload
+        If InvokeRequired Then Invoke(New GetFile.BytesToDownloadEventHandler(AddressOf _fileDownload_BytesToDownload), intUniqueID, intTotalBytes) : Exit Sub
         ProgressBar1.Maximum = intTotalBytes
         ProgressBar1.Value = 0
         uiDownloadMaximumLabel.Text = CInt(intTotalBytes / 1024).ToString & "KB"
